@@ -1,0 +1,68 @@
+Imports System
+Imports System.Net
+Imports System.Net.Mail
+Imports System.Net.NetworkInformation
+Imports System.Security.Cryptography.X509Certificates
+
+Public Class mySendMail
+
+
+
+    ''' <summary>
+    ''' Sends one HTML message to a single recipient. The From address and the login user name both
+    ''' come from senderEmail.
+    ''' </summary>
+    Public Sub SendMessage(ByVal subject As String, ByVal messageBody As String, ByVal fromAddress As String, _
+        ByVal toAddress As String, ByVal ccAddress As String, ByVal attachfilepath As String, _
+        ByVal smtpServer As String, ByVal portNumber As Integer, ByVal senderEmail As String, _
+        ByVal senderPassword As String, ByVal useSSL As Boolean, ByVal useSPA As Boolean)
+
+
+        Dim s As New SmtpClient(smtpServer, portNumber)
+        ' MailAddress throws on an empty or malformed address, so nothing is sent in that case.
+        Dim myToAddress As New MailAddress(toAddress)
+        Dim m As New MailMessage()
+        m.To.Add(myToAddress)
+        Dim myFromAddress As New MailAddress(senderEmail)
+
+        m.From = myFromAddress
+        m.IsBodyHtml = True
+
+        m.Subject = subject
+        m.Body = messageBody
+
+
+        Dim myCredentials As New NetworkCredential(senderEmail, senderPassword)
+
+        s.Credentials = myCredentials
+
+        s.EnableSsl = useSSL
+
+        s.Send(m)
+    End Sub ' SendMessage
+
+    Shared Function ValidateServerCertificate() As Boolean
+        Return True
+
+
+    End Function
+
+    ''' <summary>
+    ''' Accepts the server certificate only when the policy check reports no errors. Any error is
+    ''' written to the console and the connection is refused.
+    ''' </summary>
+    Public Shared Function ValidateServerCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+        If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
+            Return True
+
+
+        Else
+            Console.WriteLine("Certificate error: {0}", sslPolicyErrors)
+            ' Do not allow this client to communicate with unauthenticated servers.
+            Return False
+
+
+        End If
+
+    End Function 'ValidateServerCertificate
+End Class
