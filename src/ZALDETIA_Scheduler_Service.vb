@@ -145,14 +145,14 @@ Public Class ZALDETIA_Scheduler_Service
 						If Not IsDBNull(theD_rs.Fields("fMilestones").Value) Then
 							DEBUG_MODE_KEY_MILESTONES = CBool((theD_rs.Fields("fMilestones").Value))
 						End If
-						If Not IsDBNull(theD_rs.Fields("fMilestones").Value) Then
-							DEBUG_MODE_DB = CBool((theD_rs.Fields("fDetail").Value))
+						If Not IsDBNull(theD_rs.Fields("fDatabase").Value) Then
+							DEBUG_MODE_DB = CBool((theD_rs.Fields("fDatabase").Value))
 						End If
-						If Not IsDBNull(theD_rs.Fields("fMilestones").Value) Then
-							DEBUG_MODE_OPC = CBool((theD_rs.Fields("fDetail").Value))
+						If Not IsDBNull(theD_rs.Fields("fOPC").Value) Then
+							DEBUG_MODE_OPC = CBool((theD_rs.Fields("fOPC").Value))
 						End If
-						If Not IsDBNull(theD_rs.Fields("fMilestones").Value) Then
-							DEBUG_MODE_TIMER_FIRE = CBool((theD_rs.Fields("fDetail").Value))
+						If Not IsDBNull(theD_rs.Fields("fOther").Value) Then
+							DEBUG_MODE_TIMER_FIRE = CBool((theD_rs.Fields("fOther").Value))
 						End If
 
 						System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Debug= " & theD_rs.Fields(0).Value & ", " & theD_rs.Fields(1).Value & ", " & theD_rs.Fields(2).Value & ", " & theD_rs.Fields(3).Value & ", " & theD_rs.Fields(4).Value & Environment.NewLine)
