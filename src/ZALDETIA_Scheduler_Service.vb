@@ -700,7 +700,7 @@ Public Class ZALDETIA_Scheduler_Service
 								FailedDeactivatePKs(deactivateTryCount) &= ", '" & rsX.Fields("fPK").Value & "'"
 							End If
 							If Not IsDBNull(rsX.Fields("fDeactivateTryCount").Value) AndAlso CInt(rsX.Fields("fDeactivateTryCount").Value) + 1 >= 50 Then
-								RetryDeactivations.Add(New RetryDeactivation(CStr(rsX.Fields("fPK").Value), CInt(rsX.Fields("fDeviceAddress").Value), CInt(rsX.Fields("fInstanceNumber").Value), CInt(rsX.Fields("fBACnetDeviceCode").Value), CInt(rsX.Fields("fType").Value), CInt(rsX.Fields("fZoneNumber").Value), CStr(rsX.Fields("fName").Value), CInt(rsX.Fields("fPriority").Value)))
+								RetryDeactivations.Add(New RetryDeactivation(CStr(rsX.Fields("fPK").Value), CInt(rsX.Fields("fDeviceAddress").Value), CInt(rsX.Fields("fInstanceNumber").Value), CInt(rsX.Fields("fBACnetDeviceCode").Value), CInt(rsX.Fields("fType").Value), CInt(rsX.Fields("fZoneNumber").Value), CStr(rsX.Fields("fName").Value), CInt(rsX.Fields("fPriority").Value)) With {.ObjectCode = CStr(rsX.Fields("fObjectCode").Value)})
 							End If
 						End If
 						rsX.MoveNext()
