@@ -1,0 +1,25 @@
+-- The ZoneDial database, as SQLite in place of Jet: the tables and columns that the scheduler reads
+-- and writes. Dates and times are DATETIME text yyyy-MM-dd HH:mm:ss; a time alone lies on
+-- 1899-12-30, as Jet stores it.
+CREATE TABLE tbl_Debug (fDetail INTEGER, fMilestones INTEGER, fDatabase INTEGER, fOPC INTEGER, fOther INTEGER);
+
+CREATE TABLE tbl_Status (fPK TEXT PRIMARY KEY, fSchedulerLastTime DATETIME, fSchedulerLastDate DATETIME);
+INSERT INTO tbl_Status (fPK) VALUES ('18000000000000000000');
+
+CREATE TABLE tbl_Zone (fPK TEXT PRIMARY KEY, fName TEXT, fZoneNumber INTEGER, fBACnet INTEGER,
+  fBACnetDeviceCode INTEGER, fDeviceAddress INTEGER, fInstanceNumber INTEGER, fObjectCode TEXT,
+  fPriority INTEGER, fOPCTagName TEXT, fAttribute TEXT);
+
+CREATE TABLE tbl_Executed_Overrides (fPK TEXT PRIMARY KEY, rZone TEXT, rRequestingUser TEXT,
+  rCurtailedRequest TEXT, fType INTEGER, fStartDate DATETIME, fStartTime DATETIME, fEndDate DATETIME,
+  fEndTime DATETIME, [eventend] DATETIME, fTimeDuration INTEGER, fDurationMinutes INTEGER,
+  fCallConfirmedTime DATETIME, fCallConfirmedDate DATETIME, fCancelled INTEGER,
+  fExecuted INTEGER NOT NULL DEFAULT 0, fExecuteTryCount INTEGER, fSchedulerExecuteTime DATETIME,
+  fSchedulerExecuteDate DATETIME, fDeactivatedTime DATETIME, fDeactivateTryCount INTEGER);
+
+CREATE TABLE tbl_ZoneBACnetPoints (fRootInstance INTEGER, fInstanceNumber INTEGER, fBACnetDeviceCode INTEGER);
+
+CREATE TABLE tbl_USER (fPK TEXT PRIMARY KEY, fFirstName TEXT, fLastName TEXT, fEmail TEXT);
+
+CREATE TABLE tbl_Notifications (fPK TEXT PRIMARY KEY, fEmail TEXT, fUser TEXT, fStartTime DATETIME,
+  fEndTime DATETIME, fZone TEXT, fAction TEXT, fType INTEGER, fZoneNumber INTEGER, fSent INTEGER);
