@@ -44,7 +44,7 @@ Public Class OpcTests
         Running.Reset()
         Running.Zone("Z1", 1, 0, 0, 23, 2, "AV", 0, "Link1", "PV")
         Running.Zone("Z2", 2, 0, 0, 24, 2, "AV", 0, "Link1", "PV")
-        Running.Request("R1", "Z1", 0, 10, 60, executed:=1)
+        Running.Request("R1", "Z1", 0, 10, 2, executed:=1)
         Running.Request("C1", "Z1", 2, 1, 10, curtailed:="R1")
         Running.Request("R2", "Z2", 0, 70, -5, executed:=1)
         Running.Request("C2", "Z2", 2, 1, 10, curtailed:="R2")
