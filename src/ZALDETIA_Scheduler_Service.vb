@@ -128,11 +128,6 @@ Public Class ZALDETIA_Scheduler_Service
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Started service " & vbCrLf)
 
 
-			tDelegate = New TimerCallback(AddressOf TimerFireEvent)
-			' The first callback runs at once on a thread-pool thread and may start before the
-			' debug flags below are loaded.
-			oTimer = New System.Threading.Timer(tDelegate, Me, 0, TIMER_INTERVAL)
-
 			If (OpenDB_Connection()) Then
 				Try
 					Dim theD_rs As ADODB.Recordset = activeConn.Execute("SELECT fDetail, fMilestones, fDatabase, fOPC, fOther from tbl_Debug")
@@ -162,6 +157,11 @@ Public Class ZALDETIA_Scheduler_Service
 					'swallow this error
 				End Try
 			End If
+
+			tDelegate = New TimerCallback(AddressOf TimerFireEvent)
+			' The first callback runs at once on a thread-pool thread, once the debug flags above
+			' are loaded and this thread no longer writes to the log or uses the connection.
+			oTimer = New System.Threading.Timer(tDelegate, Me, 0, TIMER_INTERVAL)
 		Catch ex As Exception
 			Try
 				EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler failure during start")
