@@ -58,8 +58,9 @@ Friend Class Running
 
     ''' <summary>
     ''' A database made from the shipped schema, an empty log folder, only these devices listed to
-    ''' the bacwp stand-in and no writes, no retries queued. Starts inside a minute that the test's
-    ''' first passes can finish in, so that the minutes sent are exact.
+    ''' the bacwp stand-in and no writes, no retries queued, the debug flags as compiled but for
+    ''' DEBUG_MODE_TIMER_FIRE, on, so that each pass ends with " EXIT ". Starts inside a minute that
+    ''' the test's first passes can finish in, so that the minutes sent are exact.
     ''' </summary>
     Public Shared Sub Reset(ByVal ParamArray devices() As String)
         If Now.Second >= 50 Then Thread.Sleep((61 - Now.Second) * 1000)
@@ -72,7 +73,9 @@ Friend Class Running
         File.Delete(Tools & "writes")
         GetType(RetryRequests).GetField("RetryList", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
         GetType(RetryDeactivations).GetField("RetryDeacList", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
-        GetType(ZALDETIA_Scheduler_Service).GetField("DEBUG_MODE_TIMER_FIRE", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, True)
+        For Each flag As String In {"DEBUG_MODE_KEY_MILESTONES", "DEBUG_MODE_DB", "DEBUG_MODE_OPC", "DEBUG_MODE_LINE_DETAIL", "DEBUG_MODE_TIMER_FIRE"}
+            GetType(ZALDETIA_Scheduler_Service).GetField(flag, BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, flag.EndsWith("DETAIL") Or flag.EndsWith("FIRE"))
+        Next
     End Sub
 
     Public Shared Function Query(ByVal sql As String, ByVal ParamArray values() As Object) As Object
@@ -124,11 +127,15 @@ Friend Class Running
         Return If(File.Exists(Tools & "writes"), File.ReadAllLines(Tools & "writes"), New String() {})
     End Function
 
+    ''' <summary>
+    ''' The day's log, read by another process: Mono refuses the service's appends while this
+    ''' process holds the file open, as Windows does.
+    ''' </summary>
     Public Shared Function Log() As String
         Dim path As String = ZALDETIA_Scheduler_Service.LogFileName.Replace("\"c, "/"c)
         If Not File.Exists(path) Then Return ""
-        Using reader As New StreamReader(New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
-            Return reader.ReadToEnd()
+        Using cat As Process = Process.Start(New ProcessStartInfo("cat", path) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return cat.StandardOutput.ReadToEnd()
         End Using
     End Function
 End Class

@@ -42,6 +42,7 @@ Public Class ServiceTests
         Running.Reset()
         Running.Query("INSERT INTO tbl_Debug (fDetail, fMilestones, fDatabase) VALUES (NULL, 0, 1)")
         Using s As New Running()
+            Assert.Contains(" DB = 1", Running.Log())
             s.Pass()
             Assert.Contains(" Debug= ", Running.Log())
             Assert.Contains(" DB open", Running.Log())
