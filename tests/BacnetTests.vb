@@ -98,7 +98,7 @@ Public Class BacnetTests
         Using s As New Running()
             Assert.Equal(1L, CLng(Running.Column("C1", "fExecuted")))
             Assert.Equal("12 4 7 85 8 -1 0 0", Running.Writes().First())
-            Dim newEnd As DateTime = CDate(Running.Column("R1", "fEndDate")).Add(CDate(Running.Column("R1", "fEndTime")).TimeOfDay)
+            Dim newEnd As DateTime = Running.EndOf("R1")
             Assert.InRange(newEnd, Now.AddMinutes(-1), Now)
             Assert.Equal(newEnd.AddSeconds(-newEnd.Second), Running.Column("R1", "eventend"))
             Assert.Contains("] CURTAILED Zone #3 in 0 hours, 0 minutes (Zone 3).", Running.Log())

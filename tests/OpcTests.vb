@@ -51,7 +51,7 @@ Public Class OpcTests
         Using s As New Running()
             Assert.Equal(10, Item("Link1.@23.AV.PV#2"))
             Assert.Equal(1L, CLng(Running.Column("C1", "fExecuted")))
-            Dim newEnd As DateTime = CDate(Running.Column("R1", "fEndDate")).Add(CDate(Running.Column("R1", "fEndTime")).TimeOfDay)
+            Dim newEnd As DateTime = Running.EndOf("R1")
             Assert.InRange(newEnd, Now.AddMinutes(9), Now.AddMinutes(10))
             Assert.Equal(newEnd.AddSeconds(-newEnd.Second), Running.Column("R1", "eventend"))
             Assert.Contains("] CURTAILED Zone #1 in 10 minutes (Zone 1).", Running.Log())

@@ -69,7 +69,7 @@ Friend Class Running
         For Each f As String In Directory.GetFiles("C:/ZoneDial/Logs")
             File.Delete(f)
         Next
-        File.WriteAllLines(Tools & "devices", devices)
+        Running.Devices(devices)
         File.Delete(Tools & "writes")
         GetType(RetryRequests).GetField("RetryList", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
         GetType(RetryDeactivations).GetField("RetryDeacList", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
@@ -116,6 +116,13 @@ Friend Class Running
               endAt.ToString("1899-12-30 HH:mm:ss"), started + ends, executed, tries, deactivateTries, curtailed, user)
     End Sub
 
+    ''' <summary>
+    ''' The request's end, fEndDate with fEndTime's time of day.
+    ''' </summary>
+    Public Shared Function EndOf(ByVal request As String) As DateTime
+        Return CDate(Column(request, "fEndDate")).Add(CDate(Column(request, "fEndTime")).TimeOfDay)
+    End Function
+
     Public Shared Sub Devices(ByVal ParamArray listed() As String)
         File.WriteAllLines(Tools & "devices", listed)
     End Sub
@@ -129,7 +136,7 @@ Friend Class Running
 
     ''' <summary>
     ''' The day's log, read by another process: Mono refuses the service's appends while this
-    ''' process holds the file open, as Windows does.
+    ''' process holds the file open.
     ''' </summary>
     Public Shared Function Log() As String
         Dim path As String = ZALDETIA_Scheduler_Service.LogFileName.Replace("\"c, "/"c)
