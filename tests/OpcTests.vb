@@ -63,10 +63,11 @@ Public Class OpcTests
     <Fact>
     Public Sub AZoneWithoutAnOpcTagFailsWithTheOpcError()
         Running.Reset()
-        Running.Zone("Z1", 1, 0, 0, 25, 2, "AV", 0, "", "PV")
-        Running.Request("R1", "Z1", 0, 10, 60)
+        Running.Query("INSERT INTO tbl_Zone (fPK, fName, fZoneNumber, fBACnet, fDeviceAddress, fInstanceNumber, fObjectCode, fOPCTagName, fAttribute) " &
+                      "VALUES ('Z1', 'Zone 1', 1, 0, 25, 2, 'AV', '', 'PV')")
+        Running.Request("R1", "Z1", 0, 10, 60, tries:=4)
         Using s As New Running()
-            Assert.Equal(1L, CLng(Running.Column("R1", "fExecuteTryCount")))
+            Assert.Equal(5L, CLng(Running.Column("R1", "fExecuteTryCount")))
             Assert.Contains("OPC failure, error = OPC_E_INVALIDITEMID", Running.Log())
             Assert.Contains("FAIL - RETRY Zone #1 (Zone 1)", Running.Log())
         End Using
