@@ -424,10 +424,11 @@ Public Class ZALDETIA_Scheduler_Service
 				If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " processing " & rsX.Fields("fPK").Value & vbCrLf)
 
 				If rsX.Fields("fBACnet").Value = 0 Then
-					If rsX.Fields("fType").Value = 2 Then
+					If rsX.Fields("fType").Value = 2 AndAlso Not IsDBNull(rsX.Fields("TEC.fEndTime").Value) Then
 						' The curtailed request's end time is placed on today's date. If that time
 						' has passed, there is nothing to cut short. The row is left unexecuted
-						' and is looked at again next pass.
+						' and is looked at again next pass. A curtailment without a curtailed
+						' request is written as it stands.
 						curtailedEnd = CDate(rsX.Fields("TEC.fEndTime").Value)
 						curtailedEnd = New DateTime(Now.Year, Now.Month, Now.Day, curtailedEnd.Hour, curtailedEnd.Minute, curtailedEnd.Second)
 						If curtailedEnd < Now Then

@@ -48,6 +48,8 @@ Public Class OpcTests
         Running.Request("C1", "Z1", 2, 1, 10, curtailed:="R1")
         Running.Request("R2", "Z2", 0, 70, -5, executed:=1)
         Running.Request("C2", "Z2", 2, 1, 10, curtailed:="R2")
+        Running.Zone("Z3", 3, 0, 0, 26, 2, "AV", 0, "Link1", "PV")
+        Running.Request("C3", "Z3", 2, 1, 10)
         Using s As New Running()
             Assert.Equal(10, Item("Link1.@23.AV.PV#2"))
             Assert.Equal(1L, CLng(Running.Column("C1", "fExecuted")))
@@ -57,6 +59,8 @@ Public Class OpcTests
             Assert.Contains("] CURTAILED Zone #1 in 10 minutes (Zone 1).", Running.Log())
             Assert.Equal(0L, CLng(Running.Column("C2", "fExecuted")))
             Assert.Equal(0, Item("Link1.@24.AV.PV#2"))
+            Assert.Equal(1L, CLng(Running.Column("C3", "fExecuted")))
+            Assert.Equal(10, Item("Link1.@26.AV.PV#2"))
         End Using
     End Sub
 
