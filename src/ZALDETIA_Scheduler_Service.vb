@@ -825,7 +825,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet deactivate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -850,7 +850,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower() & "  ASIC1 deactivate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -904,7 +904,7 @@ Public Class ZALDETIA_Scheduler_Service
 			updateDeltaEntelliweb = res.IndexOf("Acknowledged!") > -1
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -931,7 +931,7 @@ Public Class ZALDETIA_Scheduler_Service
 			releaseOverride = res.IndexOf("Acknowledged!") > -1
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -957,7 +957,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -1001,7 +1001,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  ASIC3 update (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -1026,7 +1026,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  ASIC1 activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -1056,7 +1056,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACiQ " & logString & " (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 
@@ -1081,7 +1081,7 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 		Catch ex As Exception
-			MsgBox("Error: " & ex.Message)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
 	End Function
 

@@ -1,3 +1,5 @@
+Imports System.IO
+
 Public Class BacnetTests
 
     <Fact>
@@ -51,6 +53,22 @@ Public Class BacnetTests
             Assert.Contains(" RETRY Zone #2 (Zone 2).", Running.Log())
             Assert.Equal({"13 4 7 85 8 -1 9 1"}, Running.Writes())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMissingToolFailsTheRequestAndThePassGoesOn()
+        Running.Reset("12")
+        Running.Zone("Z1", 1, 1, 3, 12, 7)
+        Running.Request("R1", "Z1", 0, 10, 60)
+        File.Move(Running.Tools & "bacwp.exe", Running.Tools & "bacwp.gone")
+        Try
+            Using s As New Running()
+                Assert.Equal(1L, CLng(Running.Column("R1", "fExecuteTryCount")))
+                Assert.Contains("FAIL - RETRY Zone #1", Running.Log())
+            End Using
+        Finally
+            File.Move(Running.Tools & "bacwp.gone", Running.Tools & "bacwp.exe")
+        End Try
     End Sub
 
     <Fact>
