@@ -250,6 +250,11 @@ Public Class ZALDETIA_Scheduler_Service
 		Dim curtailEndTimes() As DateTime = Nothing
 		Dim bSuccess As Boolean
 
+		' A pass that finds this flag set returns without processing. It returns before the Try, so
+		' it leaves the running pass's notifications, connection, flag and timer alone.
+		If skipProcessing Then Exit Sub
+		skipProcessing = True
+
 		Try
 			Dim today As Date
 			Dim oneMinuteAhead As DateTime
@@ -274,12 +279,9 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " start processing " & vbCrLf)
 			If DEBUG_MODE_TIMER_FIRE Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " ENTER " & vbCrLf)
 
-			' A pass that finds this flag set returns without processing. This pass then stops the
-			' timer. The Finally block clears the flag and re-arms the timer with TIMER_INTERVAL
-			' as its due time, so the next pass starts 15 seconds after this one ends, not on a
-			' fixed beat.
-			If skipProcessing Then Exit Sub
-			skipProcessing = True
+			' This pass stops the timer. The Finally block clears the flag and re-arms the timer
+			' with TIMER_INTERVAL as its due time, so the next pass starts 15 seconds after this
+			' one ends, not on a fixed beat.
 			oTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite) 'disable timer
 			If DEBUG_MODE_TIMER_FIRE Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " timer reset " & vbCrLf)
 

@@ -38,6 +38,30 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ACallbackDuringAPassLeavesThatPassAlone()
+        Running.Reset()
+        Running.Zone("Z1", 1, 1, 3, 12, 7)
+        Using s As New Running()
+            Running.Request("R1", "Z1", 0, 10, 60)
+            File.Delete(Running.Tools & "devices")
+            Process.Start("mkfifo", """" & Running.Tools & "devices""").WaitForExit()
+            Dim first As New Thread(AddressOf s.Pass)
+            Try
+                first.Start()
+                Do Until Running.Log().Contains(" processing R1")
+                    Thread.Sleep(100)
+                Loop
+                s.Pass()
+                File.WriteAllText(Running.Tools & "devices", "12" & vbLf)
+                first.Join()
+            Finally
+                File.Delete(Running.Tools & "devices")
+            End Try
+            Assert.Equal(1L, CLng(Running.Column("R1", "fExecuted")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EachDebugFlagReadsItsOwnColumn()
         Running.Reset()
         Running.Query("INSERT INTO tbl_Debug (fDetail, fMilestones, fDatabase) VALUES (NULL, 0, 1)")
