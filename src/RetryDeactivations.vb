@@ -164,6 +164,7 @@ Public Class RetryDeactivations
             End If
 
         Catch ex As Exception
+            File.AppendAllText(ZALDETIA_Scheduler_Service.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbNewLine)
         End Try
     End Sub
 

@@ -199,6 +199,7 @@ Public Class RetryRequests
             End If
 
         Catch ex As Exception
+            File.AppendAllText(ZALDETIA_Scheduler_Service.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbNewLine)
         End Try
     End Sub
 

@@ -47,6 +47,21 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub RetryAllLogsABatchUpdateThatFails()
+        Running.Reset("12")
+        Using s As New Running()
+            RetryRequests.Add(Retry("A", Now.AddHours(1)))
+            RetryDeactivations.Add(New RetryDeactivation("B", 12, 7, 3, 0, 3, "Zone 3", 8))
+            Dim lost As New ADODB.Connection()
+            For tick As Integer = 1 To 4
+                RetryRequests.RetryAll(lost, "#12:00:00 AM#", "#" & Today.ToString("MM/dd/yyyy") & "#")
+                RetryDeactivations.RetryAllDeactivations(lost, "#12:00:00 AM#", "#" & Today.ToString("MM/dd/yyyy") & "#")
+            Next
+            Assert.Equal(3, Running.Log().Split({"Operation is not allowed when the object is closed."}, StringSplitOptions.None).Length)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheDeviceCodeTestsMatchTheirCodesAndNeverNull()
         Assert.Equal({True, False}, {Utilities.isASIC1Device(1), Utilities.isASIC1Device(2)})
         Assert.Equal({True, True, False}, {Utilities.isASIC3Device(2), Utilities.isASIC3Device(3), Utilities.isASIC3Device(4)})
