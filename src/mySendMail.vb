@@ -18,27 +18,29 @@ Public Class mySendMail
         ByVal senderPassword As String, ByVal useSSL As Boolean, ByVal useSPA As Boolean)
 
 
-        Dim s As New SmtpClient(smtpServer, portNumber)
-        ' MailAddress throws on an empty or malformed address, so nothing is sent in that case.
-        Dim myToAddress As New MailAddress(toAddress)
-        Dim m As New MailMessage()
-        m.To.Add(myToAddress)
-        Dim myFromAddress As New MailAddress(senderEmail)
+        Using s As New SmtpClient(smtpServer, portNumber), m As New MailMessage()
+            ' MailAddress throws on an empty or malformed address, so nothing is sent in that case.
+            Dim myToAddress As New MailAddress(toAddress)
+            m.To.Add(myToAddress)
+            If ccAddress <> "" Then m.CC.Add(ccAddress)
+            If attachfilepath <> "" Then m.Attachments.Add(New Attachment(attachfilepath))
+            Dim myFromAddress As New MailAddress(senderEmail)
 
-        m.From = myFromAddress
-        m.IsBodyHtml = True
+            m.From = myFromAddress
+            m.IsBodyHtml = True
 
-        m.Subject = subject
-        m.Body = messageBody
+            m.Subject = subject
+            m.Body = messageBody
 
 
-        Dim myCredentials As New NetworkCredential(senderEmail, senderPassword)
+            Dim myCredentials As New NetworkCredential(senderEmail, senderPassword)
 
-        s.Credentials = myCredentials
+            s.Credentials = myCredentials
 
-        s.EnableSsl = useSSL
+            s.EnableSsl = useSSL
 
-        s.Send(m)
+            s.Send(m)
+        End Using
     End Sub ' SendMessage
 
     Shared Function ValidateServerCertificate() As Boolean

@@ -100,7 +100,8 @@ Public Class ServiceTests
                 End Try
             Loop
             Assert.ThrowsAny(Of ArgumentException)(Sub() mail.SendMessage("Not sent", "<b>no</b>", "", "", "", "", "127.0.0.1", 8025, "scheduler@example.com", "secret", False, False))
-            mail.SendMessage("Zone 3 on", "<b>Zone 3</b> is active", "", "ann@example.com", "", "", "127.0.0.1", 8025, "scheduler@example.com", "secret", False, False)
+            File.WriteAllText("zone3.txt", "Zone 3 schedule")
+            mail.SendMessage("Zone 3 on", "<b>Zone 3</b> is active", "", "ann@example.com", "bob@example.com", "zone3.txt", "127.0.0.1", 8025, "scheduler@example.com", "secret", False, False)
         Finally
             sink.Kill()
         End Try
@@ -109,5 +110,7 @@ Public Class ServiceTests
         Assert.Contains("text/html", received)
         Assert.Contains("<b>Zone 3</b> is active", received)
         Assert.DoesNotContain("Not sent", received)
+        Assert.Contains("bob@example.com", received)
+        Assert.Contains("zone3.txt", received)
     End Sub
 End Class
