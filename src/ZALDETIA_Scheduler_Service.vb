@@ -89,6 +89,8 @@ Public Class ZALDETIA_Scheduler_Service
     Private Const HEARTBEAT_INTERVAL As Integer = 15000 'milliseconds
 
     Private skipProcessing As Boolean = False
+    ' Set while the service is paused or stopped, so a running pass does not re-arm the timer.
+    Private bTimerStopped As Boolean = False
     Private curHeartBeatLineNumber As Short = -1
     Private Const MAX_INT32_VALUE As Integer = 2000000000
 
@@ -195,6 +197,7 @@ Public Class ZALDETIA_Scheduler_Service
 			EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler paused")
 
 			' A pass already running is not interrupted by pausing.
+			bTimerStopped = True
 			oTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite) 'disable timer
 		Catch evEx As Exception
 		End Try
@@ -206,6 +209,7 @@ Public Class ZALDETIA_Scheduler_Service
 		Try
 			EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler continuing")
 
+			bTimerStopped = False
 			oTimer.Change(TIMER_INTERVAL, TIMER_INTERVAL)  ' enable timer
 		Catch evEx As Exception
 		End Try
@@ -216,6 +220,8 @@ Public Class ZALDETIA_Scheduler_Service
 	Protected Overrides Sub OnStop()
 		Try
 			EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler stopped")
+			bTimerStopped = True
+			oTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite) 'disable timer
 		Catch evEx As Exception
 		End Try
 		Me.Timer1.Enabled = False
@@ -279,9 +285,9 @@ Public Class ZALDETIA_Scheduler_Service
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " start processing " & vbCrLf)
 			If DEBUG_MODE_TIMER_FIRE Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " ENTER " & vbCrLf)
 
-			' This pass stops the timer. The Finally block clears the flag and re-arms the timer
-			' with TIMER_INTERVAL as its due time, so the next pass starts 15 seconds after this
-			' one ends, not on a fixed beat.
+			' This pass stops the timer. The Finally block clears the flag and, unless the service
+			' is paused or stopped, re-arms the timer with TIMER_INTERVAL as its due time, so the
+			' next pass starts 15 seconds after this one ends, not on a fixed beat.
 			oTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite) 'disable timer
 			If DEBUG_MODE_TIMER_FIRE Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " timer reset " & vbCrLf)
 
@@ -781,7 +787,7 @@ Public Class ZALDETIA_Scheduler_Service
 			Catch ex As Exception
 			End Try
 			skipProcessing = False
-			oTimer.Change(TIMER_INTERVAL, TIMER_INTERVAL)  ' enable timer
+			If Not bTimerStopped Then oTimer.Change(TIMER_INTERVAL, TIMER_INTERVAL)  ' enable timer
 			If DEBUG_MODE_TIMER_FIRE Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " EXIT " & vbCrLf)
 		End Try
 	End Sub
