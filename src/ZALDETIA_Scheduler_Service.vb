@@ -345,7 +345,7 @@ Public Class ZALDETIA_Scheduler_Service
 				" TEO.fStartDate >= #" & sLookBackDate & "# AND TEO.fStartTime >= #" & sLookBackTime & "# AND " & _
 				" ((TEO.fEndTime > #" & sNowTime & "# AND TEO.fEndDate = #" & today & "#) OR " & _
 				" (TEO.fEndDate > #" & today & "#)))) " & _
-				" OR (TEO.fType = 2 AND TEO.fStartDate = #" & today & "# OR TEO.fEndDate = #" & today & "#) " & _
+				" OR ((TEO.fType = 2 AND TEO.fStartDate = #" & today & "# OR TEO.fEndDate = #" & today & "#) AND (TEO.fExecuteTryCount IS NULL OR TEO.fExecuteTryCount <= " & MAX_RETRY_COUNT & ")) " & _
 				" ORDER BY TEO.fType, TEO.fStartDate, TEO.fStartTime, TEO.fTimeDuration DESC, TEO.fDurationMinutes DESC"
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " sSQL =" & sSQL & vbCrLf)
 
