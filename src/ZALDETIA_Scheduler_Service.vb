@@ -819,7 +819,7 @@ Public Class ZALDETIA_Scheduler_Service
 			p.StartInfo.UseShellExecute = False
 			p.StartInfo.RedirectStandardOutput = True
 			p.StartInfo.CreateNoWindow = True
-			p.StartInfo.Arguments = " " & CStr(devAddress) & " 19 2 85 1 -1 2 5"
+			p.StartInfo.Arguments = " " & CStr(devAddress) & " 2 " & CStr(devInstance) & " 85 1 -1 2 0"
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
 			Dim res As String
