@@ -832,6 +832,7 @@ Public Class ZALDETIA_Scheduler_Service
 			deactivateBACnetDevice = res.IndexOf("Acknowledged!") > -1
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet deactivate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -857,6 +858,7 @@ Public Class ZALDETIA_Scheduler_Service
 			deactivateASIC1BACnetDevice = res.IndexOf("Acknowledged!") > -1
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower() & "  ASIC1 deactivate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -911,6 +913,7 @@ Public Class ZALDETIA_Scheduler_Service
 			res = sr.ReadToEnd()
 			updateDeltaEntelliweb = res.IndexOf("Acknowledged!") > -1
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -938,6 +941,7 @@ Public Class ZALDETIA_Scheduler_Service
 			res = sr.ReadToEnd()
 			releaseOverride = res.IndexOf("Acknowledged!") > -1
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -964,6 +968,7 @@ Public Class ZALDETIA_Scheduler_Service
 			updateJACEDevice = res.IndexOf("Acknowledged!") > -1
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -1008,6 +1013,7 @@ Public Class ZALDETIA_Scheduler_Service
 
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  ASIC3 update (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -1033,6 +1039,7 @@ Public Class ZALDETIA_Scheduler_Service
 			activateASIC1BACnetDevice = res.IndexOf("Acknowledged!") > -1
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  ASIC1 activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -1063,6 +1070,7 @@ Public Class ZALDETIA_Scheduler_Service
 			logString = If(writeValue = 0, "deactivate", "activate")
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACiQ " & logString & " (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
@@ -1088,6 +1096,7 @@ Public Class ZALDETIA_Scheduler_Service
 			activateBACnetDevice = res.IndexOf("Acknowledged!") > -1
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACnet activate (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
+			p.Close()
 		Catch ex As Exception
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Error: " & ex.Message & vbCrLf)
 		End Try
