@@ -9,8 +9,9 @@ Public Class mySendMail
 
 
     ''' <summary>
-    ''' Sends one HTML message to a single recipient. The From address and the login user name both
-    ''' come from senderEmail.
+    ''' Sends one HTML message to toAddress, copied to ccAddress and with the file attachfilepath
+    ''' when these are not empty. The From address and the login user name both come from
+    ''' senderEmail.
     ''' </summary>
     Public Sub SendMessage(ByVal subject As String, ByVal messageBody As String, ByVal fromAddress As String, _
         ByVal toAddress As String, ByVal ccAddress As String, ByVal attachfilepath As String, _
