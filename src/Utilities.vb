@@ -94,7 +94,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then
             Return False
         Else
-            Return CLng(iCode) = 8
+            Return CLng(iCode) = DVC_DELTA_ENTELLIWEB
         End If
 
     End Function
@@ -104,7 +104,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then
             Return False
         Else
-            Return CLng(iCode) = 7
+            Return CLng(iCode) = DVC_JACE_8000
         End If
     End Function
 
@@ -114,7 +114,7 @@ Public Module Utilities
             Return False
 
         End If
-        Return CLng(iCode) = 6
+        Return CLng(iCode) = DVC_BACIQ
 
     End Function
 

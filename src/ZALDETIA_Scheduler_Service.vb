@@ -847,7 +847,7 @@ Public Class ZALDETIA_Scheduler_Service
 			p.StartInfo.UseShellExecute = False
 			p.StartInfo.RedirectStandardOutput = True
 			p.StartInfo.CreateNoWindow = True
-			p.StartInfo.Arguments = " " & CStr(devAddress) & " " & "19 2 85 1 -1 2 " & CStr(5)
+			p.StartInfo.Arguments = " " & CStr(devAddress) & " 19 2 85 1 -1 2 " & CStr(Utilities.DEFAULT_ASIC1_SCHEDULE_STATE)
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
 			Dim res As String
@@ -975,11 +975,11 @@ Public Class ZALDETIA_Scheduler_Service
 	End Function
 
 	Public Shared Function activateBACiQDevice(ByVal devAddress As Long) As Boolean
-		Return updateBACiQDeviceStatus(devAddress, 1)
+		Return updateBACiQDeviceStatus(devAddress, Utilities.OVERRIDE_BACIQ_TO_OCCUPIED)
 	End Function
 
 	Public Shared Function deactivateBACiQDevice(ByVal devAddress As Long) As Boolean
-		Return updateBACiQDeviceStatus(devAddress, 0)
+		Return updateBACiQDeviceStatus(devAddress, Utilities.OVERRIDE_UNOCCUPIED)
 	End Function
 
 	Public Shared Function updateASIC3BACnetDevice(ByVal devAddress As Long, ByVal devInstance As Integer, ByVal duration As Integer, ByVal BACnetObjectType As Integer, ByVal BACnetPriority As Integer) As Boolean
@@ -996,7 +996,7 @@ Public Class ZALDETIA_Scheduler_Service
 			' Any positive duration writes the same active value, so the length is not sent. The
 			' zone stays on until the deactivation pass releases it.
 			If duration > 0 Then
-				active = 1
+				active = Utilities.OVERRIDE_ASIC3_TO_OCCUPIED
 				p.StartInfo.Arguments = " " & CStr(devAddress) & " " & CStr(BACnetObjectType) & " " & CStr(devInstance) & " 85 " & CStr(BACnetPriority) & " -1 9 " & CStr(active)
 			Else
 				Return releaseOverride(devAddress, devInstance, BACnetObjectType, BACnetPriority)
@@ -1028,7 +1028,7 @@ Public Class ZALDETIA_Scheduler_Service
 			p.StartInfo.UseShellExecute = False
 			p.StartInfo.RedirectStandardOutput = True
 			p.StartInfo.CreateNoWindow = True
-			p.StartInfo.Arguments = " " & CStr(devAddress) & " " & "19 2 85 1 -1 2 " & CStr(2)
+			p.StartInfo.Arguments = " " & CStr(devAddress) & " 19 2 85 1 -1 2 " & CStr(Utilities.OVERRIDE_ASIC1_TO_OCCUPIED)
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
 			Dim res As String
@@ -1057,7 +1057,7 @@ Public Class ZALDETIA_Scheduler_Service
 			p.StartInfo.UseShellExecute = False
 			p.StartInfo.RedirectStandardOutput = True
 			p.StartInfo.CreateNoWindow = True
-			p.StartInfo.Arguments = " " & CStr(devAddress) & " " & "5 1 85 1 -1 9 " & CStr(writeValue)
+			p.StartInfo.Arguments = " " & CStr(devAddress) & " 5 1 85 1 -1 9 " & CStr(writeValue)
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
 			Dim res As String
@@ -1067,7 +1067,7 @@ Public Class ZALDETIA_Scheduler_Service
 			sr = p.StandardOutput
 			res = sr.ReadToEnd()
 			updateBACiQDeviceStatus = res.IndexOf("Acknowledged!") > -1
-			logString = If(writeValue = 0, "deactivate", "activate")
+			logString = If(writeValue = Utilities.OVERRIDE_UNOCCUPIED, "deactivate", "activate")
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  BACiQ " & logString & " (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
 			p.Close()
