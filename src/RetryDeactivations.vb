@@ -100,7 +100,7 @@ Public Class RetryDeactivations
                                         If .Deactivated Then
                                             ' Type 2 changes only the log wording. Both kinds
                                             ' count as a success.
-                                            If .DeactivationType = 2 Then
+                                            If .DeactivationType = ZALDETIA_Scheduler_Service.CURTAIL_OVERRIDE Then
                                                 msg = " CURTAILING Zone #" & .ZoneNumber & " (" & .ZoneName & ")."
                                                 ZALDETIA_Scheduler_Service.AddTextToList(msg, False)
                                             Else

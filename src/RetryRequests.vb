@@ -130,7 +130,7 @@ Public Class RetryRequests
                                             If .Activated Then
                                                 ' Type 2 changes only the log wording. Both kinds
                                                 ' count as a success.
-                                                If .Type = 2 Then
+                                                If .Type = ZALDETIA_Scheduler_Service.CURTAIL_OVERRIDE Then
                                                     logString = " CURTAILING Zone #" & .ZoneNumber & " (" & .ZoneName & ")."
                                                     ZALDETIA_Scheduler_Service.AddTextToList(logString, False)
                                                 Else

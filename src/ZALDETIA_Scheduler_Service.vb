@@ -39,8 +39,7 @@ Public Class ZALDETIA_Scheduler_Service
 	Private bCheckForPhoneModule As Boolean = True
 
 	''' <summary>
-	''' The first three match fObjectCode for Delta devices. The last three match fType values; the
-	''' code compares fType with the literal 2 for curtailments.
+	''' The first three match fObjectCode for Delta devices. The last three are the fType values.
 	''' </summary>
 	Public Const BACNET_BINARY_OUTPUT As Integer = 4
 	Public Const BACNET_BINARY_VALUE As Integer = 5
@@ -388,7 +387,7 @@ Public Class ZALDETIA_Scheduler_Service
 
 				' Zones of running non-curtailment requests are collected here. The deactivation
 				' query later excludes them, so an overlapping request keeps the zone on.
-				If Now >= startDateTime And Now <= endDateTime And rsX.Fields("fType").Value <> 2 Then
+				If Now >= startDateTime And Now <= endDateTime And rsX.Fields("fType").Value <> CURTAIL_OVERRIDE Then
 					If ActiveZonePKs.Trim.Length = 0 Then
 						ActiveZonePKs = "'" & rsX.Fields("ZonePK").Value & "'"
 					Else
@@ -399,7 +398,7 @@ Public Class ZALDETIA_Scheduler_Service
 					Else
 						ActiveZoneFilter = " OR (fDeviceAddress = " & rsX.Fields("fDeviceAddress").Value & " AND fInstanceNumber = " & rsX.Fields("fInstanceNumber").Value & " AND fOPCTagName = '" & rsX.Fields("fOPCTagName").Value & "' AND fAttribute = '" & rsX.Fields("fAttribute").Value & "') "
 					End If
-				ElseIf rsX.Fields("fType").Value = 2 Then
+				ElseIf rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then
 					If Not IsDBNull(rsX.Fields("fExecuted").Value) AndAlso Not (rsX.Fields("fExecuted").Value = 0) Then
 						rsX.MoveNext()
 						Continue Do
@@ -432,7 +431,7 @@ Public Class ZALDETIA_Scheduler_Service
 				If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " processing " & rsX.Fields("fPK").Value & vbCrLf)
 
 				If rsX.Fields("fBACnet").Value = 0 Then
-					If rsX.Fields("fType").Value = 2 AndAlso Not IsDBNull(rsX.Fields("TEC.fEndTime").Value) Then
+					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE AndAlso Not IsDBNull(rsX.Fields("TEC.fEndTime").Value) Then
 						' The curtailed request's end time is placed on today's date. If that time
 						' has passed, there is nothing to cut short. The row is left unexecuted
 						' and is looked at again next pass. A curtailment without a curtailed
@@ -449,7 +448,7 @@ Public Class ZALDETIA_Scheduler_Service
 					' durationMinutes is at least 1 here, so this branch runs for every BACnet
 					' zone. Curtailments send 0, which the ASIC3, JACE and Delta writers treat as
 					' a release or zero write.
-					If rsX.Fields("fType").Value = 2 Then durationMinutes = 0
+					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then durationMinutes = 0
 					objectCode = -1
 					If IsNumeric(rsX.Fields("fObjectCode").Value) Then objectCode = CInt(rsX.Fields("fObjectCode").Value)
 					priority = CInt(rsX.Fields("fPriority").Value)
@@ -494,7 +493,7 @@ Public Class ZALDETIA_Scheduler_Service
 					notification &= "~" & rsX.Fields("fZoneNumber").Value
 					notification &= "~" & startDateTime.ToString("MM/dd/yyyy HH.mm.s")
 					notification &= "~" & endDateTime.ToString("MM/dd/yyyy HH.mm.s")
-					If rsX.Fields("fType").Value = 2 Then
+					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then
 						' The curtailed request's new end is now plus durationMinutes. For BACnet
 						' curtailments that is now, since their duration was set to 0 above.
 						newEndDate = DateTime.Now
@@ -541,7 +540,7 @@ Public Class ZALDETIA_Scheduler_Service
 					' requestedTime shows what the user asked for. getHoursMins below shows the
 					' remaining minutes actually sent.
 					requestedTime = getTimeString(hoursObj, minutesObj)
-					If rsX.Fields("fType").Value = 2 Then
+					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then
 						msg = "[" & DateTime.Now.ToLongTimeString & "] CURTAILED Zone #" & rsX.Fields("fZoneNumber").Value & " in " & getHoursMins(CLng(durationMinutes)) & " (" & rsX.Fields("ZoneName").Value & ")."
 						AddTextToList(msg, False)
 					Else
@@ -1220,7 +1219,7 @@ Public Class ZALDETIA_Scheduler_Service
 				If DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Errors(1) is zero in send_OPC" & vbCrLf)
 				' The loop body runs at most once. It is skipped for curtailments, so they always
 				' go straight to the write.
-				Do While loop_cnt2 < 1 And Not (requestType = 2) 'only do this one time
+				Do While loop_cnt2 < 1 And Not (requestType = CURTAIL_OVERRIDE) 'only do this one time
 					Server.OPCGroups.Item(cvName).SyncRead(readSource, 1, serverHandles, readValues, Errors)
 					ValueRead = readValues(1)
 					If IsNothing(ValueRead) Then
