@@ -4,10 +4,6 @@
 Public Class RetryDeactivation
     Public RetryFrequency As Short = 4
     Public RetryLimit As Integer = 50
-    ''' <summary>
-    ''' RetryDeactivations matches the literals 1 and 0 against Tick's result, so these values must
-    ''' not change.
-    ''' </summary>
     Public Const SUBMIT As Integer = 1
     Public Const REMOVE As Integer = 0
     Public Const WAIT As Integer = 2

@@ -19,7 +19,7 @@ Public Class RetryDeactivations
         If RetryDeacList Is Nothing Then
             ReDim RetryDeacList(index)
         Else
-            If FindIndex(newRequest.fPK) = -1 Then
+            If FindIndex(newRequest.fPK) = Utilities.NOT_FOUND Then
                 index = RetryDeacList.Length
                 ReDim Preserve RetryDeacList(index)
             Else
@@ -34,7 +34,7 @@ Public Class RetryDeactivations
     ''' Linear search by fPK. Returns -1 when the list is empty or the key is absent.
     ''' </summary>
     Public Shared Function FindIndex(ByVal PK As String) As Integer
-        Dim index As Integer = -1
+        Dim index As Integer = Utilities.NOT_FOUND
         If Not RetryDeacList Is Nothing Then
             For i = 0 To RetryDeacList.Length - 1
                 If RetryDeacList(i).fPK = PK Then
@@ -66,7 +66,7 @@ Public Class RetryDeactivations
                         If Not RetryDeacList(index) Is Nothing Then
                             With RetryDeacList(index)
                                 Select Case .Tick(.fPK)
-                                    Case 1
+                                    Case RetryDeactivation.SUBMIT
                                         Dim msg As String
                                         ' An entry already marked deactivated is not sent to the
                                         ' device again.
@@ -119,7 +119,7 @@ Public Class RetryDeactivations
                                                 successCount += 1
                                             End If
                                         End If
-                                    Case 0
+                                    Case RetryDeactivation.REMOVE
                                         If failurePKs = "" Then
                                             failurePKs = "'" & .fPK & "'"
                                         Else

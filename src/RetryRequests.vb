@@ -18,7 +18,7 @@ Public Class RetryRequests
         If RetryList Is Nothing Then
             ReDim RetryList(index)
         Else
-            If FindIndex(newRequest.fPK) = -1 Then
+            If FindIndex(newRequest.fPK) = Utilities.NOT_FOUND Then
                 index = RetryList.Length
                 ReDim Preserve RetryList(index)
             Else
@@ -33,7 +33,7 @@ Public Class RetryRequests
     ''' Linear search by fPK. Returns -1 when the list is empty or the key is absent.
     ''' </summary>
     Public Shared Function FindIndex(ByVal PK As String) As Integer
-        Dim index As Integer = -1
+        Dim index As Integer = Utilities.NOT_FOUND
         If Not RetryList Is Nothing Then
             For i = 0 To RetryList.Length - 1
                 If RetryList(i).fPK = PK Then
@@ -75,13 +75,13 @@ Public Class RetryRequests
                                 End If
 
                                 Select Case tickResult
-                                    Case 1
+                                    Case RetryRequest.SUBMIT
                                         ' If the end time passes between the two checks, the
                                         ' request is abandoned instead of sent.
                                         If Now > .RequestEndTime Then
                                             '"NULL" is being passed into this field from the database if the request has no end time.  if a valid end time is assigned, its being removed
                                             .Abandoned = True
-                                            tickResult = 0
+                                            tickResult = RetryRequest.REMOVE
                                         Else
                                             Dim logString As String
 
@@ -209,7 +209,7 @@ Public Class RetryRequests
     Public Shared Sub Remove(ByVal PK As String)
         If Not RetryList Is Nothing Then
             Dim index As Integer = FindIndex(PK)
-            If Not index = -1 Then
+            If Not index = Utilities.NOT_FOUND Then
                 If RetryList.Length > 1 Then
                     For i As Short = index To RetryList.Length - 2
                         RetryList(i) = RetryList(i + 1)
