@@ -244,7 +244,7 @@ Public Class ZALDETIA_Scheduler_Service
 		' Holds failed deactivation keys, grouped by the try count being written. There are slots
 		' 0 to 51. The deactivation query only admits stored counts below 50, so the new count is
 		' at most 50 and always has a slot. Slot 0 stays unused.
-		Dim FailedDeactivatePKs(51) As String
+		Dim FailedDeactivatePKs(Utilities.MAX_DEACTIVATE_TRY_COUNT + 1) As String
 		Dim ActiveZoneFilter As String = ""
 		Dim sExecTime As String = ""
 		Dim sExecDate As String = ""
@@ -366,7 +366,7 @@ Public Class ZALDETIA_Scheduler_Service
 			Do While Not rsX.EOF
 				' The trailing OR in the query bypasses the cancellation filter, so cancelled rows
 				' can still arrive and are dropped here.
-				If Not IsDBNull(rsX.Fields("fCancelled").Value) AndAlso rsX.Fields("fCancelled").Value <> 0 Then
+				If Not IsDBNull(rsX.Fields("fCancelled").Value) AndAlso rsX.Fields("fCancelled").Value <> Utilities.DB_BOOLEAN_FALSE Then
 					rsX.MoveNext()
 					Continue Do
 				End If
@@ -399,7 +399,7 @@ Public Class ZALDETIA_Scheduler_Service
 						ActiveZoneFilter = " OR (fDeviceAddress = " & rsX.Fields("fDeviceAddress").Value & " AND fInstanceNumber = " & rsX.Fields("fInstanceNumber").Value & " AND fOPCTagName = '" & rsX.Fields("fOPCTagName").Value & "' AND fAttribute = '" & rsX.Fields("fAttribute").Value & "') "
 					End If
 				ElseIf rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then
-					If Not IsDBNull(rsX.Fields("fExecuted").Value) AndAlso Not (rsX.Fields("fExecuted").Value = 0) Then
+					If Not IsDBNull(rsX.Fields("fExecuted").Value) AndAlso Not (rsX.Fields("fExecuted").Value = Utilities.DB_BOOLEAN_FALSE) Then
 						rsX.MoveNext()
 						Continue Do
 					End If
@@ -407,12 +407,12 @@ Public Class ZALDETIA_Scheduler_Service
 					' A pending curtailment takes its zone out of the protected list, so the
 					' deactivation pass may switch it off.
 					ActiveZonePKs = ActiveZonePKs.Replace(CStr(rsX.Fields("ZonePK").Value), "")
-				ElseIf Not (rsX.Fields("fExecuted").Value = 0 And Now < endDateTime) Then
+				ElseIf Not (rsX.Fields("fExecuted").Value = Utilities.DB_BOOLEAN_FALSE And Now < endDateTime) Then
 					rsX.MoveNext()
 					Continue Do
 				End If
 
-				If rsX.Fields("fExecuted").Value <> 0 Then
+				If rsX.Fields("fExecuted").Value <> Utilities.DB_BOOLEAN_FALSE Then
 					rsX.MoveNext()
 					Continue Do
 				End If
@@ -430,7 +430,7 @@ Public Class ZALDETIA_Scheduler_Service
 
 				If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " processing " & rsX.Fields("fPK").Value & vbCrLf)
 
-				If rsX.Fields("fBACnet").Value = 0 Then
+				If rsX.Fields("fBACnet").Value = Utilities.DB_BOOLEAN_FALSE Then
 					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE AndAlso Not IsDBNull(rsX.Fields("TEC.fEndTime").Value) Then
 						' The curtailed request's end time is placed on today's date. If that time
 						' has passed, there is nothing to cut short. The row is left unexecuted
@@ -707,7 +707,7 @@ Public Class ZALDETIA_Scheduler_Service
 							Else
 								FailedDeactivatePKs(deactivateTryCount) &= ", '" & rsX.Fields("fPK").Value & "'"
 							End If
-							If Not IsDBNull(rsX.Fields("fDeactivateTryCount").Value) AndAlso CInt(rsX.Fields("fDeactivateTryCount").Value) + 1 >= 50 Then
+							If Not IsDBNull(rsX.Fields("fDeactivateTryCount").Value) AndAlso CInt(rsX.Fields("fDeactivateTryCount").Value) + 1 >= Utilities.MAX_DEACTIVATE_TRY_COUNT Then
 								RetryDeactivations.Add(New RetryDeactivation(CStr(rsX.Fields("fPK").Value), CInt(rsX.Fields("fDeviceAddress").Value), CInt(rsX.Fields("fInstanceNumber").Value), CInt(rsX.Fields("fBACnetDeviceCode").Value), CInt(rsX.Fields("fType").Value), CInt(rsX.Fields("fZoneNumber").Value), CStr(rsX.Fields("fName").Value), CInt(rsX.Fields("fPriority").Value)) With {.ObjectCode = CStr(rsX.Fields("fObjectCode").Value)})
 							End If
 						End If
@@ -1219,7 +1219,7 @@ Public Class ZALDETIA_Scheduler_Service
 				If DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Errors(1) is zero in send_OPC" & vbCrLf)
 				' The loop body runs at most once. It is skipped for curtailments, so they always
 				' go straight to the write.
-				Do While loop_cnt2 < 1 And Not (requestType = CURTAIL_OVERRIDE) 'only do this one time
+				Do While loop_cnt2 < OPC_READ_RETRY_COUNT And Not (requestType = CURTAIL_OVERRIDE) 'only do this one time
 					Server.OPCGroups.Item(cvName).SyncRead(readSource, 1, serverHandles, readValues, Errors)
 					ValueRead = readValues(1)
 					If IsNothing(ValueRead) Then
@@ -1247,7 +1247,7 @@ Public Class ZALDETIA_Scheduler_Service
 				'changed for 3.0.6, curtailment goes straight to ERROR
 				If DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Between read and write events in send_OPC" & vbCrLf)
 
-				Do While Not Success And loop_cnt < 2
+				Do While Not Success And loop_cnt < OPC_WRITE_RETRY_COUNT
 					Server.OPCGroups.Item(cvName).SyncWrite(1, serverHandles, Values, Errors)
 
 					If Errors(1) = 0 Then
@@ -1255,8 +1255,8 @@ Public Class ZALDETIA_Scheduler_Service
 					Else
 						loop_cnt += 1
 						' E_FAIL, OPC_E_INVALIDITEMID, CO_E_SERVER_EXEC_FAILURE
-						If Errors(1) = &H80004005 Or Errors(1) = &HC0040008 Or Errors(1) = &H80080005 Then loop_cnt = 2
-						If loop_cnt = 2 Then printOPC_Error()
+						If Errors(1) = &H80004005 Or Errors(1) = &HC0040008 Or Errors(1) = &H80080005 Then loop_cnt = OPC_WRITE_RETRY_COUNT
+						If loop_cnt = OPC_WRITE_RETRY_COUNT Then printOPC_Error()
 					End If
 				Loop
 			Else
@@ -1269,7 +1269,7 @@ Public Class ZALDETIA_Scheduler_Service
 			' A single read-back confirms the write. A read of RequestedTime − 1 is accepted to
 			' allow for countdown. Example: 90 requested and 89 read passes; 88 read returns
 			' False. A Nothing read leaves the result at its default False.
-			While (loop_cnt2 < 1 And Success)
+			While (loop_cnt2 < OPC_READ_RETRY_COUNT And Success)
 				Server.OPCGroups.Item(cvName).OPCItems.Item(1).Read(readSource, ValueRead)
 				loop_cnt2 += 1
 				If Not IsNothing(ValueRead) Then
@@ -1425,7 +1425,7 @@ QuitThisFunction:
 	Public Function OpenDB_Connection() As Boolean
 		Try
 			OpenDB_Connection = False
-            If activeConn.State = 0 Then 'closed
+            If activeConn.State = ADODB.ObjectStateEnum.adStateClosed Then
                 activeConn.ConnectionString = ("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\ZoneDial\DB\ZoneDial.mdb;Jet OLEDB:Engine Type=5;")
                 activeConn.Open()
                 If DEBUG_MODE_DB Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " DB open" & vbCrLf)
