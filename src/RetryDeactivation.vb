@@ -11,7 +11,7 @@ Public Class RetryDeactivation
     Public fPK As String
     Private attempts As Short
     Private ticks As Short
-    Private retryInterval As Object
+    Private retryInterval As Short
 
     Public OPCtag As String = ""
     Public Address As Integer

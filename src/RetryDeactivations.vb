@@ -179,9 +179,7 @@ Public Class RetryDeactivations
                 For i As Short = index To RetryDeacList.Length - 2
                     RetryDeacList(i) = RetryDeacList(i + 1)
                 Next
-                Dim last = RetryDeacList.Length - 2
-
-                ReDim Preserve RetryDeacList(CInt(last))
+                ReDim Preserve RetryDeacList(RetryDeacList.Length - 2)
             Else
                 RetryDeacList = Nothing
             End If

@@ -12,7 +12,7 @@ Public Class RetryRequest
     Public fPK As String
     Private attempts As Long
     Private ticks As Short
-    Private retryInterval As Object
+    Private retryInterval As Short
 
     Public OPCtag As String = ""
     Public Address As Integer

@@ -214,9 +214,7 @@ Public Class RetryRequests
                     For i As Short = index To RetryList.Length - 2
                         RetryList(i) = RetryList(i + 1)
                     Next
-                    Dim last = RetryList.Length - 2
-
-                    ReDim Preserve RetryList(CInt(last))
+                    ReDim Preserve RetryList(RetryList.Length - 2)
                 Else
                     RetryList = Nothing
                 End If

@@ -125,7 +125,7 @@ Public Class ZALDETIA_Scheduler_Service
 			' rolls over at midnight.
 			LogFileName = LogFilePath & "Scheduler_Log" & Format(Now(), "_MM_dd_yyyy") & ".log"
 			Dim cv As System.Version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version
-			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Version = " & cv.ToString() & "  Working directory = " & System.Reflection.Assembly.GetExecutingAssembly().Location.ToString() & vbCrLf)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Version = " & cv.ToString() & "  Working directory = " & System.Reflection.Assembly.GetExecutingAssembly().Location & vbCrLf)
 			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Started service " & vbCrLf)
 
 
@@ -136,19 +136,19 @@ Public Class ZALDETIA_Scheduler_Service
 					' default.
 					If Not theD_rs.EOF Then
 						If Not IsDBNull(theD_rs.Fields("fDetail").Value) Then
-							DEBUG_MODE_LINE_DETAIL = CBool((theD_rs.Fields("fDetail").Value))
+							DEBUG_MODE_LINE_DETAIL = CBool(theD_rs.Fields("fDetail").Value)
 						End If
 						If Not IsDBNull(theD_rs.Fields("fMilestones").Value) Then
-							DEBUG_MODE_KEY_MILESTONES = CBool((theD_rs.Fields("fMilestones").Value))
+							DEBUG_MODE_KEY_MILESTONES = CBool(theD_rs.Fields("fMilestones").Value)
 						End If
 						If Not IsDBNull(theD_rs.Fields("fDatabase").Value) Then
-							DEBUG_MODE_DB = CBool((theD_rs.Fields("fDatabase").Value))
+							DEBUG_MODE_DB = CBool(theD_rs.Fields("fDatabase").Value)
 						End If
 						If Not IsDBNull(theD_rs.Fields("fOPC").Value) Then
-							DEBUG_MODE_OPC = CBool((theD_rs.Fields("fOPC").Value))
+							DEBUG_MODE_OPC = CBool(theD_rs.Fields("fOPC").Value)
 						End If
 						If Not IsDBNull(theD_rs.Fields("fOther").Value) Then
-							DEBUG_MODE_TIMER_FIRE = CBool((theD_rs.Fields("fOther").Value))
+							DEBUG_MODE_TIMER_FIRE = CBool(theD_rs.Fields("fOther").Value)
 						End If
 
 						System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Debug= " & theD_rs.Fields(0).Value & ", " & theD_rs.Fields(1).Value & ", " & theD_rs.Fields(2).Value & ", " & theD_rs.Fields(3).Value & ", " & theD_rs.Fields(4).Value & Environment.NewLine)
@@ -358,8 +358,8 @@ Public Class ZALDETIA_Scheduler_Service
 			Dim curtailedEnd As DateTime
 			Dim objectCode, priority As Integer
 			Dim notification As String
-			Dim notifyIndex As Object
-			Dim newEndDate, newEndTime As DateTime
+			Dim notifyIndex As Integer
+			Dim newEnd As DateTime
 			Dim deviceCode As Integer
 			Dim requestedTime, msg As String
 
@@ -496,10 +496,7 @@ Public Class ZALDETIA_Scheduler_Service
 					If rsX.Fields("fType").Value = CURTAIL_OVERRIDE Then
 						' The curtailed request's new end is now plus durationMinutes. For BACnet
 						' curtailments that is now, since their duration was set to 0 above.
-						newEndDate = DateTime.Now
-						newEndTime = DateTime.Now
-						newEndDate = DateAdd(DateInterval.Minute, durationMinutes, newEndDate)
-						newEndTime = DateAdd(DateInterval.Minute, durationMinutes, newEndTime)
+						newEnd = DateAdd(DateInterval.Minute, durationMinutes, DateTime.Now)
 						curtailCount += 1
 						' These arrays are used from index 1 up to curtailCount; slot 0 is never
 						' filled.
@@ -513,8 +510,8 @@ Public Class ZALDETIA_Scheduler_Service
 						Else
 							curtailedPKs(curtailCount) = "UNK"
 						End If
-						curtailEndDates(curtailCount) = newEndDate
-						curtailEndTimes(curtailCount) = newEndTime
+						curtailEndDates(curtailCount) = newEnd
+						curtailEndTimes(curtailCount) = newEnd
 						notification &= "~0~is being deactivated at"
 					Else
 						notification &= "~1~is active until"
@@ -865,7 +862,7 @@ Public Class ZALDETIA_Scheduler_Service
 
 	Public Shared Function deactivateJACEDevice(ByVal devAddress As Long, ByVal devInstance As Integer) As Boolean
 		' A zero duration is how a JACE zone is switched off.
-		Return updateJACEDevice(devAddress, devInstance, CDbl(0.0))
+		Return updateJACEDevice(devAddress, devInstance, 0)
 	End Function
 
 	Public Shared Function deactivateDeltaEntelliweb(ByVal devAddress As Long, ByVal devInstance As Integer, ByVal objectType As Integer, ByVal priority As Integer) As Boolean
@@ -885,10 +882,7 @@ Public Class ZALDETIA_Scheduler_Service
 
 		Dim p As New Process
 		Dim theWorkingFolder As New IO.DirectoryInfo("C:\ZALDETIA Controls\BACnetTools")
-		Dim newPriority As Integer = priority
-		Dim BACnetObjectType As Integer = -1
 
-		BACnetObjectType = objectType
 		Try
 			p.StartInfo.WorkingDirectory = theWorkingFolder.FullName
 			p.StartInfo.UseShellExecute = False
@@ -897,13 +891,13 @@ Public Class ZALDETIA_Scheduler_Service
 			' A zero duration releases the override instead of writing one. The process object is
 			' then never started.
 			If duration = 0 Then
-				Return releaseOverride(devAddress, devInstance, BACnetObjectType, newPriority)
+				Return releaseOverride(devAddress, devInstance, objectType, priority)
 			Else
-				p.StartInfo.Arguments = " " & CStr(devAddress) & " " & CStr(BACnetObjectType) & " " & CStr(devInstance) & " 85 " & CStr(newPriority) & " -1 9 1"
+				p.StartInfo.Arguments = " " & CStr(devAddress) & " " & CStr(objectType) & " " & CStr(devInstance) & " 85 " & CStr(priority) & " -1 9 1"
 			End If
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
-			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments.ToString & vbCrLf)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments & vbCrLf)
 
 			Dim res As String
 			Dim sr As IO.StreamReader
@@ -921,17 +915,16 @@ Public Class ZALDETIA_Scheduler_Service
 	Public Shared Function releaseOverride(ByVal devAddress As Long, ByVal devInstance As Integer, ByVal thisObject As Integer, ByVal thisPriority As Integer) As Boolean
 		Dim p As New Process
 		Dim theWorkingFolder As New System.IO.DirectoryInfo("C:\ZALDETIA Controls\BACnetTools")
-		Dim newPriority As Integer = thisPriority
 
 		Try
 			p.StartInfo.WorkingDirectory = theWorkingFolder.FullName
 			p.StartInfo.UseShellExecute = False
 			p.StartInfo.RedirectStandardOutput = True
 			p.StartInfo.CreateNoWindow = True
-			p.StartInfo.Arguments = " " & CStr(devAddress) & " " & CStr(thisObject) & " " & CStr(devInstance) & " 85 " & CStr(newPriority) & " -1 0 0"
+			p.StartInfo.Arguments = " " & CStr(devAddress) & " " & CStr(thisObject) & " " & CStr(devInstance) & " 85 " & CStr(thisPriority) & " -1 0 0"
 			p.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
 			p.Start()
-			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments.ToString & vbCrLf)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments & vbCrLf)
 
 			Dim res As String
 			Dim sr As IO.StreamReader
@@ -1008,7 +1001,7 @@ Public Class ZALDETIA_Scheduler_Service
 			sr = p.StandardOutput
 			res = sr.ReadToEnd()
 			updateASIC3BACnetDevice = res.IndexOf("Acknowledged!") > -1
-			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments.ToString & vbCrLf)
+			System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " bacwp " & p.StartInfo.Arguments & vbCrLf)
 
 			If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & "  ASIC3 update (" & CStr(devAddress) & "): " & res & vbCrLf)
 			p.WaitForExit()
@@ -1129,13 +1122,10 @@ Public Class ZALDETIA_Scheduler_Service
 	''' </summary>
 	Public Function updateCurtailedRequest(ByVal theCurtailedRequestPK As String, ByVal newMinutes As Integer) As Boolean
 		Try
-			Dim newDateTime As DateTime = DateTime.Now
-			Dim newDateTime2 As DateTime = DateTime.Now
-			newDateTime = DateAdd(DateInterval.Minute, newMinutes, newDateTime)
-			newDateTime2 = DateAdd(DateInterval.Minute, newMinutes, newDateTime2)
+			Dim newEnd As DateTime = DateAdd(DateInterval.Minute, newMinutes, DateTime.Now)
 			activeConn.Execute("UPDATE tbl_Executed_Overrides SET " & _
-							" fEndTime = #" & newDateTime2.ToString("hh:mm tt") & "#, " & _
-							"fEndDate = #" & newDateTime.ToString("MM/dd/yyyy") & "# " & _
+							" fEndTime = #" & newEnd.ToString("hh:mm tt") & "#, " & _
+							"fEndDate = #" & newEnd.ToString("MM/dd/yyyy") & "# " & _
 							"WHERE fPK = '" & Replace(theCurtailedRequestPK, "'", "''") & "'")
 			updateCurtailedRequest = True
 		Catch ex As Exception
@@ -1426,7 +1416,7 @@ QuitThisFunction:
 		Try
 			OpenDB_Connection = False
             If activeConn.State = ADODB.ObjectStateEnum.adStateClosed Then
-                activeConn.ConnectionString = ("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\ZoneDial\DB\ZoneDial.mdb;Jet OLEDB:Engine Type=5;")
+                activeConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\ZoneDial\DB\ZoneDial.mdb;Jet OLEDB:Engine Type=5;"
                 activeConn.Open()
                 If DEBUG_MODE_DB Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " DB open" & vbCrLf)
                 OpenDB_Connection = True
@@ -1555,7 +1545,7 @@ QuitThisFunction:
 		' Make sure uKey is 20 digits 
 		If Len(uKey) < 20 Then
 			' Null is fewer than 20, so pad additional '0's in front of any other characters 
-			uKey = uKey.PadRight(20, CChar("0"))
+			uKey = uKey.PadRight(20, "0"c)
 		ElseIf Len(uKey) > 20 Then
 			' Null is greater than 20 digits, so return the first 20 digits 
 			uKey = uKey.Substring(0, 20)
