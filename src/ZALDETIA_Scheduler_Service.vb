@@ -91,7 +91,7 @@ Public Class ZALDETIA_Scheduler_Service
     ' Set while the service is paused or stopped, so a running pass does not re-arm the timer.
     Private bTimerStopped As Boolean = False
     Private curHeartBeatLineNumber As Short = -1
-    Private Const MAX_INT32_VALUE As Integer = 2000000000
+    Private Const MAX_CLIENT_HANDLE As Integer = 2000000000
 
     ''' <summary>
     ''' These are filled by the OPC calls and read afterwards by printOPC_Error. They describe only
@@ -263,7 +263,7 @@ Public Class ZALDETIA_Scheduler_Service
 		Try
 			Dim today As Date
 			Dim oneMinuteAhead As DateTime
-			Dim sNowTime As String
+			Dim sOneMinuteAheadTime As String
 			Dim lookBack As DateTime
 			Dim sLookBackDate As String
 			Dim sLookBackTime As String
@@ -315,7 +315,7 @@ Public Class ZALDETIA_Scheduler_Service
 			' The query admits starts up to one minute ahead, but the loop below skips any row
 			' whose start is still after Now. Such a row is picked up on a later pass.
 			oneMinuteAhead = DateAdd(DateInterval.Minute, 1, DateTime.Now)
-			sNowTime = oneMinuteAhead.ToString("T")
+			sOneMinuteAheadTime = oneMinuteAhead.ToString("T")
 			' Only requests started within the last 9 hours are considered. At 15:00 the floor is
 			' 06:00 the same day. At 03:00 the look-back falls on the previous day, so the time
 			' floor drops to midnight. Otherwise the separate fStartTime test would reject today's
@@ -340,9 +340,9 @@ Public Class ZALDETIA_Scheduler_Service
 				" FROM (tbl_Executed_Overrides TEO INNER JOIN tbl_Zone TZ ON TEO.rZone = TZ.fPK) LEFT OUTER JOIN tbl_Executed_Overrides TEC ON TEO.rCurtailedRequest = TEC.fPK " & _
 				" WHERE (((TEO.fCancelled IS NULL OR TEO.fCancelled = 0) AND " & _
 				" (TEO.fExecuteTryCount IS NULL OR TEO.fExecuteTryCount <= " & MAX_RETRY_COUNT & ") AND " & _
-				" ((TEO.fStartDate < #" & today & "#) OR (TEO.fStartDate = #" & today & "# AND TEO.fStartTime <= #" & sNowTime & "#)) AND " & _
+				" ((TEO.fStartDate < #" & today & "#) OR (TEO.fStartDate = #" & today & "# AND TEO.fStartTime <= #" & sOneMinuteAheadTime & "#)) AND " & _
 				" TEO.fStartDate >= #" & sLookBackDate & "# AND TEO.fStartTime >= #" & sLookBackTime & "# AND " & _
-				" ((TEO.fEndTime > #" & sNowTime & "# AND TEO.fEndDate = #" & today & "#) OR " & _
+				" ((TEO.fEndTime > #" & sOneMinuteAheadTime & "# AND TEO.fEndDate = #" & today & "#) OR " & _
 				" (TEO.fEndDate > #" & today & "#)))) " & _
 				" OR ((TEO.fType = 2 AND TEO.fStartDate = #" & today & "# OR TEO.fEndDate = #" & today & "#) AND (TEO.fExecuteTryCount IS NULL OR TEO.fExecuteTryCount <= " & MAX_RETRY_COUNT & ")) " & _
 				" ORDER BY TEO.fType, TEO.fStartDate, TEO.fStartTime, TEO.fTimeDuration DESC, TEO.fDurationMinutes DESC"
@@ -1150,7 +1150,7 @@ Public Class ZALDETIA_Scheduler_Service
 		Dim alreadyTriedToCreateNewOPCInstance As Boolean = True
 		' The group is named from the current handle counter, for example "AfterHours7". The
 		' counter advances below, so the next call uses a new name.
-		Dim cvName As Object = "AfterHours" & CStr(Unique_ClientHandle)
+		Dim groupName As String = "AfterHours" & CStr(Unique_ClientHandle)
 
 		Try
 			If DEBUG_MODE_OPC Or DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Entering send_OPC subroutine" & vbCrLf)
@@ -1159,18 +1159,18 @@ Public Class ZALDETIA_Scheduler_Service
 				GoTo QuitThisFunction
 			End If
 
-			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " adding group """ & cvName & """ (Line=" & prevLine & ") " & vbCrLf)
+			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " adding group """ & groupName & """ (Line=" & prevLine & ") " & vbCrLf)
 			prevLine += 1
-			theGroup = Server.OPCGroups.Add(cvName)
+			theGroup = Server.OPCGroups.Add(groupName)
 			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " (Line=" & prevLine & ") " & vbCrLf)
 			prevLine += 1
-			Server.OPCGroups.Item(cvName).UpdateRate = 1000
+			Server.OPCGroups.Item(groupName).UpdateRate = 1000
 			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " (Line=" & prevLine & ") " & vbCrLf)
 			prevLine += 1
-			Server.OPCGroups.Item(cvName).IsActive = True
+			Server.OPCGroups.Item(groupName).IsActive = True
 			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " (Line=" & prevLine & ") " & vbCrLf)
 			prevLine += 1
-			Server.OPCGroups.Item(cvName).IsSubscribed = theGroup.IsActive
+			Server.OPCGroups.Item(groupName).IsSubscribed = theGroup.IsActive
 			If DEBUG_MODE_OPC Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " (Line=" & prevLine & ") " & vbCrLf)
 			prevLine += 1
 			Dim theOPCItems As OPCItems = theGroup.OPCItems
@@ -1193,7 +1193,7 @@ Public Class ZALDETIA_Scheduler_Service
 			ClientHandles(1) = Unique_ClientHandle
 			Unique_ClientHandle = Unique_ClientHandle + 1
 			' The counter wraps at 2,000,000,000, below the Int32 limit of 2,147,483,647.
-			If Unique_ClientHandle > MAX_INT32_VALUE Then Unique_ClientHandle = 1
+			If Unique_ClientHandle > MAX_CLIENT_HANDLE Then Unique_ClientHandle = 1
 			accessPaths(1) = ""
 			If DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " About to send data in send_OPC" & vbCrLf)
 
@@ -1202,7 +1202,7 @@ Public Class ZALDETIA_Scheduler_Service
 			Dim loop_cnt2 As Integer
 			Dim readValues As System.Array
 
-			Server.OPCGroups.Item(cvName).OPCItems.AddItems(1, ItemIDs, ClientHandles, serverHandles, Errors, DataTypes, accessPaths)
+			Server.OPCGroups.Item(groupName).OPCItems.AddItems(1, ItemIDs, ClientHandles, serverHandles, Errors, DataTypes, accessPaths)
 			readSource = OPCDataSource.OPCDevice
 			loop_cnt2 = 0
 			If Errors(1) = 0 Then
@@ -1210,7 +1210,7 @@ Public Class ZALDETIA_Scheduler_Service
 				' The loop body runs at most once. It is skipped for curtailments, so they always
 				' go straight to the write.
 				Do While loop_cnt2 < OPC_READ_RETRY_COUNT And Not (requestType = CURTAIL_OVERRIDE) 'only do this one time
-					Server.OPCGroups.Item(cvName).SyncRead(readSource, 1, serverHandles, readValues, Errors)
+					Server.OPCGroups.Item(groupName).SyncRead(readSource, 1, serverHandles, readValues, Errors)
 					ValueRead = readValues(1)
 					If IsNothing(ValueRead) Then
 						loop_cnt2 += 1
@@ -1238,7 +1238,7 @@ Public Class ZALDETIA_Scheduler_Service
 				If DEBUG_MODE_KEY_MILESTONES Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " Between read and write events in send_OPC" & vbCrLf)
 
 				Do While Not Success And loop_cnt < OPC_WRITE_RETRY_COUNT
-					Server.OPCGroups.Item(cvName).SyncWrite(1, serverHandles, Values, Errors)
+					Server.OPCGroups.Item(groupName).SyncWrite(1, serverHandles, Values, Errors)
 
 					If Errors(1) = 0 Then
 						Success = True
@@ -1260,7 +1260,7 @@ Public Class ZALDETIA_Scheduler_Service
 			' allow for countdown. Example: 90 requested and 89 read passes; 88 read returns
 			' False. A Nothing read leaves the result at its default False.
 			While (loop_cnt2 < OPC_READ_RETRY_COUNT And Success)
-				Server.OPCGroups.Item(cvName).OPCItems.Item(1).Read(readSource, ValueRead)
+				Server.OPCGroups.Item(groupName).OPCItems.Item(1).Read(readSource, ValueRead)
 				loop_cnt2 += 1
 				If Not IsNothing(ValueRead) Then
 					If ValueRead < RequestedTime - 1 Then
@@ -1306,7 +1306,7 @@ QuitThisFunction:
 				' Items and all groups are removed after every call, so groups do not build up on
 				' the shared server.
 				Try  'it just doesn't get removed - so wind it up
-					Server.OPCGroups.Item(cvName).OPCItems.Remove(Server.OPCGroups.Item(cvName).OPCItems.Count, serverHandles, Errors)
+					Server.OPCGroups.Item(groupName).OPCItems.Remove(Server.OPCGroups.Item(groupName).OPCItems.Count, serverHandles, Errors)
 				Catch removeEx As Exception
 					'swallow
 				End Try
@@ -1438,12 +1438,12 @@ QuitThisFunction:
     ''' the process lookup returns 0, the LinkOPCsvc service is started.
     ''' </summary>
     Public Shared Function OPCServer_isAvailable(ByRef thisServer As OPCAutomation.OPCServer) As Boolean
-        Dim LinkOPCLinkPID As Integer
+        Dim LinkOPCPID As Integer
         Try
             OPCServer_isAvailable = False
-			LinkOPCLinkPID = Utilities.findOtherInstanceByName("LinkOPC") 'info returned by this call not really useful
+			LinkOPCPID = Utilities.findOtherInstanceByName("LinkOPC") 'info returned by this call not really useful
             Dim clientController As New ServiceProcess.ServiceController("LinkOPCsvc")
-            If LinkOPCLinkPID = 0 Then
+            If LinkOPCPID = 0 Then
                 clientController.Start()
             End If
 
@@ -1457,7 +1457,7 @@ QuitThisFunction:
             System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " " & ex.StackTrace & vbCrLf)
         Finally
 
-            If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " server available = " & OPCServer_isAvailable & " LinkProcID = " & LinkOPCLinkPID & vbCrLf)
+            If DEBUG_MODE_LINE_DETAIL Then System.IO.File.AppendAllText(LogFileName, Format(Now(), "H:mm:ss").ToLower & " server available = " & OPCServer_isAvailable & " LinkProcID = " & LinkOPCPID & vbCrLf)
         End Try
 
     End Function
