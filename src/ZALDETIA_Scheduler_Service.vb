@@ -161,8 +161,10 @@ Public Class ZALDETIA_Scheduler_Service
 
 			tDelegate = New TimerCallback(AddressOf TimerFireEvent)
 			' The first callback runs at once on a thread-pool thread, once the debug flags above
-			' are loaded and this thread no longer writes to the log or uses the connection.
-			oTimer = New System.Threading.Timer(tDelegate, Me, 0, TIMER_INTERVAL)
+			' are loaded and this thread no longer writes to the log or uses the connection. The
+			' timer is created stopped and started once oTimer holds it, so that pass finds it.
+			oTimer = New System.Threading.Timer(tDelegate, Me, System.Threading.Timeout.Infinite, TIMER_INTERVAL)
+			oTimer.Change(0, TIMER_INTERVAL)
 		Catch ex As Exception
 			Try
 				EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler failure during start")
